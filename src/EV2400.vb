@@ -1400,6 +1400,7 @@ Imports System.Threading
     End Function
     Public Function dqRead(ByVal type As DqType, ByVal numBytes As Integer, ByRef data() As Byte) As UsbTransportStatus Implements IEV2400.dqRead
         Dim outBuf() As Byte
+        Dim iter As Integer
 
         debug("Entering dqRead()")
         Lock("dqRead")
@@ -1451,6 +1452,10 @@ Imports System.Threading
             mStats.numGeneralFailure += 1
             Return Release(UsbTransportStatus.GeneralFailure)
         End If
+
+        For iter = 0 To numBytes - 1
+            data(iter) = rxBuffer(iter + 3)
+        Next
 
         mStats.numDqRead += 1
         Return Release(UsbTransportStatus.Success)
@@ -1515,6 +1520,7 @@ Imports System.Threading
 
     Public Function uartRead(ByVal numBytes As Integer, ByRef data() As Byte) As UsbTransportStatus Implements IEV2400.uartRead
         Dim outBuf() As Byte
+        Dim iter As Integer
 
         debug("Entering uartRead()")
         Lock("uartRead")
@@ -1559,6 +1565,10 @@ Imports System.Threading
             mStats.numGeneralFailure += 1
             Return Release(UsbTransportStatus.GeneralFailure)
         End If
+
+        For iter = 0 To numBytes - 1
+            data(iter) = rxBuffer(iter + 2)
+        Next
 
         mStats.numUartRead += 1
         Return Release(UsbTransportStatus.Success)

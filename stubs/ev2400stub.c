@@ -55,11 +55,21 @@ static handle_entry handles[MAX_HANDLES];
 /* The adapter: its replies waiting to be read, and the state that its commands keep. */
 enum { GET_CAPABILITIES, GET_VERSION, SET_BUS_SPEED, SET_PULL_UPS, EEPROM_WRITE, EEPROM_READ,
        ENABLE_DISABLE_PEC, BOARD_TEST, BOARD_COMMANDS };
+enum { I2C_WRITE = 32, I2C_READ, SEND_BYTE, WRITE_BYTE, WRITE_WORD, BLOCK_WRITE, RECEIVE_BYTE, READ_BYTE,
+       READ_WORD, BLOCK_READ, GPIO_WRITE, GPIO_READ, SPI_WRITE_READ, DQ_WRITE, DQ_READ, UART_WRITE, UART_READ };
 static const uint8_t adapter_id = 1, firmware_version[3] = {2, 1, 7};
+typedef struct { uint8_t bytes[256]; int count; } byte_queue;
+/* Behind it: a target at each I2C/SMBus address from 0x08 to 0x77, each a register file with a
+ * pointer and a block per command; an 8-pin GPIO latch; SPI with MISO looped to MOSI; and the DQ
+ * and UART lines, each a loopback queue. */
 static struct {
     uint8_t replies[QUEUE_LENGTH][REPORT_LENGTH];
     int first, count;
     uint8_t bus_speed, pull_ups[3], pec_enabled, eeprom[EEPROM_SIZE];
+    uint8_t registers[128][256], pointer[128], blocks[128][256][240], block_length[128][256], gpio_latch;
+    byte_queue dq, uart;
+    uint8_t transfer[3];    /* opcode, address and command of the block transfer under way */
+    int remaining;          /* its bytes still to come */
 } adapter;
 
 static int new_handle(int kind)
@@ -85,17 +95,47 @@ static void signal_event(intptr_t event)
         e->signaled = 1;
 }
 
-static int answers(int opcode) { return opcode < BOARD_COMMANDS; }
+static int answers(int opcode) { return opcode < BOARD_COMMANDS || (opcode >= I2C_WRITE && opcode <= UART_READ); }
+
+/* Both give a non-zero status for a bad length, or for more bytes than the queue has room or holds. */
+static int enqueue(byte_queue *queue, const uint8_t *bytes, int length)
+{
+    if (length < 1 || length > 60 || queue->count + length > (int)sizeof queue->bytes)
+        return 1;
+    memcpy(queue->bytes + queue->count, bytes, length);
+    queue->count += length;
+    return 0;
+}
+
+static int dequeue(byte_queue *queue, uint8_t *bytes, int length)
+{
+    if (length < 1 || length > 60 || length > queue->count)
+        return 1;
+    memcpy(bytes, queue->bytes, length);
+    queue->count -= length;
+    memmove(queue->bytes, queue->bytes + length, queue->count);
+    return 0;
+}
 
 /* Carries out one command; rx is the reply as EV2400 reads it, with rx[1] its status. */
 static int answer(const uint8_t *command, uint8_t *rx)
 {
     int address = command[1] << 8 | command[2], length = command[3];
     int in_range = length >= 1 && length <= 60 && address + length <= EEPROM_SIZE;
+    int target = command[1] & 0x7F, acknowledges = command[1] >= 0x08 && command[1] <= 0x77;
+    uint8_t *registers = adapter.registers[target], *pointer = &adapter.pointer[target];
+    uint8_t *block = adapter.blocks[target][command[2]], *block_length = &adapter.block_length[target][command[2]];
+    int continues = adapter.remaining > 0 && memcmp(adapter.transfer, command, 3) == 0, chunk;
 
     if (!answers(command[0]))
         return 0;
     rx[0] = command[0] + 128;
+    memcpy(adapter.transfer, command, 3);
+    if (command[0] >= I2C_WRITE && command[0] <= BLOCK_READ && !acknowledges) {
+        adapter.remaining = 0;
+        rx[1] = 1;
+        return 1;
+    }
     switch (command[0]) {
     case GET_CAPABILITIES:
         rx[1] = adapter_id;
@@ -127,7 +167,85 @@ static int answer(const uint8_t *command, uint8_t *rx)
         break;
     case BOARD_TEST:
         break;
+    case I2C_WRITE:
+        rx[1] = command[2] < 1 || command[2] > 60;
+        *pointer = command[3];
+        for (int i = 1; i < command[2] && !rx[1]; i++)
+            registers[(*pointer)++] = command[3 + i];
+        break;
+    case I2C_READ:
+        rx[1] = command[2] > 60 || command[3] < 1 || command[3] > 60;
+        if (command[2] > 0)
+            *pointer = command[4];
+        for (int i = 0; i < command[3] && !rx[1]; i++)
+            rx[2 + i] = registers[(*pointer)++];
+        break;
+    case SEND_BYTE:
+        *pointer = command[2];
+        break;
+    case WRITE_BYTE:
+        registers[command[2]] = command[3];
+        break;
+    case WRITE_WORD:
+        registers[command[2]] = command[3];
+        registers[(uint8_t)(command[2] + 1)] = command[4];
+        break;
+    case RECEIVE_BYTE:
+        rx[2] = registers[*pointer];
+        break;
+    case READ_BYTE:
+        rx[2] = registers[command[2]];
+        break;
+    case READ_WORD:
+        rx[2] = registers[command[2]];
+        rx[3] = registers[(uint8_t)(command[2] + 1)];
+        break;
+    /* Byte 3 holds the bytes still outstanding; a count that does not follow on starts a new block. */
+    case BLOCK_WRITE:
+        if (!continues || command[3] != adapter.remaining) {
+            rx[1] = command[3] < 1 || command[3] > 240;
+            *block_length = rx[1] ? *block_length : command[3];
+            adapter.remaining = rx[1] ? 0 : command[3];
+        }
+        chunk = adapter.remaining < 60 ? adapter.remaining : 60;
+        memcpy(block + *block_length - adapter.remaining, command + 4, chunk);
+        adapter.remaining -= chunk;
+        break;
+    /* The first reply gives the block's length, each follow-up the count of its own bytes. */
+    case BLOCK_READ:
+        if (!continues)
+            adapter.remaining = *block_length;
+        chunk = adapter.remaining < 60 ? adapter.remaining : 60;
+        rx[2] = continues ? chunk : *block_length;
+        memcpy(rx + 3, block + *block_length - adapter.remaining, chunk);
+        adapter.remaining -= chunk;
+        break;
+    case GPIO_WRITE:
+        adapter.gpio_latch = (adapter.gpio_latch & ~command[1]) | (command[2] & command[1]);
+        break;
+    case GPIO_READ:
+        rx[2] = adapter.gpio_latch;
+        break;
+    case SPI_WRITE_READ:
+        rx[1] = command[2] < 1 || command[2] > 60;
+        memcpy(rx + 2, command + 2, rx[1] ? 0 : command[2] + 1);
+        break;
+    case DQ_WRITE:
+        rx[1] = enqueue(&adapter.dq, command + 3, command[2]);
+        break;
+    case DQ_READ:
+        rx[2] = command[2];
+        rx[1] = dequeue(&adapter.dq, rx + 3, command[2]);
+        break;
+    case UART_WRITE:
+        rx[1] = enqueue(&adapter.uart, command + 2, command[1]);
+        break;
+    case UART_READ:
+        rx[1] = dequeue(&adapter.uart, rx + 2, command[1]);
+        break;
     }
+    if (command[0] != BLOCK_WRITE && command[0] != BLOCK_READ)
+        adapter.remaining = 0;
     return 1;
 }
 

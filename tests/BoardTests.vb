@@ -36,8 +36,8 @@ Public Class BoardTests
         Dim commandMask() As Byte = Nothing
         Assert.Equal(UsbTransportStatus.Success, mAdapter.getCapabilities(id, commandMask))
         Assert.Equal(EV2400.Id.EvHighSpeed, id)
-        ' The board-level opcodes 0..7 are answered.
-        Assert.Equal(Of Byte)(&HFF, commandMask(0))
+        ' The board-level opcodes 0..7 and the bus opcodes 32..48 are answered.
+        Assert.Equal(New Byte() {&HFF, 0, 0, 0, &HFF, &HFF, 1, 0}, commandMask.Take(8).ToArray())
     End Sub
 
     <Fact>
