@@ -43,10 +43,10 @@ Imports System.Threading
         Lock("register")
         If mUsbHid.deviceIsAttached Then
             mDeviceAttached = True
-            mStats.numDriverError += 1
             Return Release(UsbTransportStatus.Success)
         Else
             mDeviceAttached = False
+            mStats.numDriverError += 1
             Return Release(UsbTransportStatus.DeviceNotFound)
         End If
     End Function
@@ -551,7 +551,7 @@ Imports System.Threading
         End If
 
         If numBytesToRead < 1 Or numBytesToRead > 60 Then
-            debug("i2cRead: invalid read length: " & numBytesToWrite)
+            debug("i2cRead: invalid read length: " & numBytesToRead)
             mStats.numInvalidLength += 1
             Return Release(UsbTransportStatus.InvalidLength)
         End If
@@ -591,6 +591,7 @@ Imports System.Threading
             dataRead(iter) = rxBuffer(iter + 2)
         Next
 
+        mStats.numI2cRead += 1
         Return Release(UsbTransportStatus.Success)
 
     End Function
@@ -1678,11 +1679,16 @@ Imports System.Threading
         Next
         ' Only the first 64 bytes of inBuf are sent. outBuf arrays are dimensioned (64), which
         ' gives 65 elements, so index 64 is never transmitted.
-        mUsbHid.ExchangeInputAndOutputReports(inBuf, 64, rxBuffer, 0)
+        debug_buffer("Sent: ", inBuf)
+        mUsbHid.ReadAndWriteToDevice(inBuf, 64, rxBuffer)
+        debug_buffer("Received: ", rxBuffer)
         Return True
     End Function
 
     Private Sub debug(ByVal str As String)
+        If mDebugCapture Then
+            mDebugFile.WriteLine(str)
+        End If
     End Sub
 
     Private Sub debug_buffer(ByVal descr As String, ByVal buffer() As Byte)
@@ -1691,6 +1697,7 @@ Imports System.Threading
         For Each b As Byte In buffer
             str.Append(b.ToString("X2") & "-")
         Next
+        debug(str.ToString())
     End Sub
 
     ''' <summary>

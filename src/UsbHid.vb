@@ -388,7 +388,7 @@ Public Class UsbHid
         End Try
     End Sub
 
-    Private Sub ReadAndWriteToDevice(buf() As Byte, length As Integer, ByRef inBuf As Byte())
+    Friend Sub ReadAndWriteToDevice(buf() As Byte, length As Integer, ByRef inBuf As Byte())
 
         Try
             ' After a removal has cleared MyDeviceDetected, the next transfer searches for the
@@ -408,6 +408,7 @@ Public Class UsbHid
     End Sub
 
     Public Shared Sub HandleException(ByVal moduleName As String, ByVal e As Exception)
+        Console.Error.WriteLine(moduleName & ": " & e.Message)
     End Sub
 
     ''' <summary>

@@ -16,6 +16,7 @@ Public Class BoardTests
     Public Sub UnpluggedAdapterIsNotFoundUntilResetAndRegister()
         Dim adapter As EV2400
         Dim version As Version = Nothing
+        Dim stats As EV2400.StatsBlock
         Environment.SetEnvironmentVariable("EV2400_STUB_UNPLUGGED", "1")
         Try
             adapter = New EV2400()
@@ -25,6 +26,9 @@ Public Class BoardTests
         Assert.False(adapter.targetAttached())
         Assert.Equal(UsbTransportStatus.DeviceNotFound, adapter.getVersion(version))
         Assert.Equal(UsbTransportStatus.DeviceNotFound, adapter.register())
+        ' getVersion and register each count the missing adapter as a driver error.
+        adapter.getStatistics(stats)
+        Assert.Equal(2, stats.numDriverError)
         adapter.reset()
         Assert.Equal(UsbTransportStatus.Success, adapter.register())
         Assert.Equal(UsbTransportStatus.Success, adapter.getVersion(version))
