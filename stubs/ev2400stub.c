@@ -131,8 +131,9 @@ static int answer(const uint8_t *command, uint8_t *rx)
         return 0;
     rx[0] = command[0] + 128;
     memcpy(adapter.transfer, command, 3);
-    if (command[0] >= I2C_WRITE && command[0] <= BLOCK_READ && !acknowledges) {
+    if (!continues)
         adapter.remaining = 0;
+    if (command[0] >= I2C_WRITE && command[0] <= BLOCK_READ && !acknowledges) {
         rx[1] = 1;
         return 1;
     }
@@ -244,8 +245,6 @@ static int answer(const uint8_t *command, uint8_t *rx)
         rx[1] = dequeue(&adapter.uart, rx + 2, command[1]);
         break;
     }
-    if (command[0] != BLOCK_WRITE && command[0] != BLOCK_READ)
-        adapter.remaining = 0;
     return 1;
 }
 
