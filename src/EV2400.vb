@@ -1268,7 +1268,7 @@ Imports System.Threading
         End If
 
         'Make sure that the slave is ok
-        If slaveSelect < 1 Or slaveSelect > 5 Then
+        If slaveSelect < 1 Or slaveSelect > 4 Then
             debug("spiWriteRead: Invalid slave number")
             mStats.numInvalidAddress += 1
             Return Release(UsbTransportStatus.InvalidAddress)

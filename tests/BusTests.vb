@@ -107,7 +107,7 @@ Public Class BusTests
         Assert.Equal(UsbTransportStatus.InvalidLength, mAdapter.blockWrite(&H12, 0, 241, data))
         Assert.Equal(UsbTransportStatus.InvalidLength, mAdapter.blockWrite(&H12, 0, 3, New Byte(1) {}))
         Assert.Equal(UsbTransportStatus.InvalidLength, mAdapter.gpioWrite(New Boolean(6) {}, New EV2400.LogicLevel(7) {}))
-        Assert.Equal(UsbTransportStatus.InvalidAddress, mAdapter.spiWriteRead(6, 1, data, data))
+        Assert.Equal(UsbTransportStatus.InvalidAddress, mAdapter.spiWriteRead(5, 1, data, data))
         Assert.Equal(UsbTransportStatus.InvalidLength, mAdapter.uartWrite(61, data))
     End Sub
 
