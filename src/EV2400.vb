@@ -106,7 +106,6 @@ Imports System.Threading
             mMutex.ReleaseMutex()
             Return UsbTransportStatus.InvalidResponse
         End If
-        mMutex.ReleaseMutex()
 
         ' Byte 1 is cast straight to Id, so a value outside the enum is passed through unchanged.
         id = rxBuffer(1)
@@ -117,6 +116,7 @@ Imports System.Threading
         For iter = 0 To 15
             commandMask(iter) = rxBuffer(iter + 2)
         Next
+        mMutex.ReleaseMutex()
 
         Return UsbTransportStatus.Success
     End Function
@@ -152,11 +152,11 @@ Imports System.Threading
             mMutex.ReleaseMutex()
             Return UsbTransportStatus.InvalidResponse
         End If
-        mMutex.ReleaseMutex()
 
         ' Reply bytes 1, 2 and 3 become the major, minor and build numbers. For example, bytes 2,
         ' 5, 0 give 2.5.0.
         version = New Version(rxBuffer(1), rxBuffer(2), rxBuffer(3))
+        mMutex.ReleaseMutex()
 
         Return UsbTransportStatus.Success
     End Function
@@ -684,7 +684,7 @@ Imports System.Threading
                 Return Release(UsbTransportStatus.Success)
             Else
                 debug("writeByte: error from target device")
-                mStats.numDriverError += 1
+                mStats.numGeneralFailure += 1
                 Return Release(UsbTransportStatus.InvalidResponse)
             End If
         Else

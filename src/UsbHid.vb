@@ -14,8 +14,8 @@ Public Class UsbHid
     Dim MyDevicePathName As String
     Dim MyHID As New Hid
     Dim MyUsbEventHandler As UsbEventHandler
-    Dim ReadHandle As Integer
-    Dim WriteHandle As Integer
+    Dim ReadHandle As Integer = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+    Dim WriteHandle As Integer = FileIOApiDeclarations.INVALID_HANDLE_VALUE
     Dim TransportDeviceDetected As Boolean = False
     Private MyDebugging As New Debugging
     Private MyDeviceManagement As New DeviceManagement
@@ -46,14 +46,21 @@ Public Class UsbHid
             ' &H8000 is DBT_DEVICEARRIVAL and &H8004 is DBT_DEVICEREMOVECOMPLETE from
             ' WM_DEVICECHANGE.
             If m.WParam.ToInt32 = &H8000 Then
-                MyDeviceManagement.DeviceNameMatch(m, MyDevicePathName)
-                TransportDeviceDetected = True
+                If MyDeviceManagement.DeviceNameMatch(m, MyDevicePathName) Then
+                    TransportDeviceDetected = True
+                End If
             ElseIf m.WParam.ToInt32 = &H8004 Then
-                ' Removal only clears the flags when the removed path matches our device, so
-                ' unplugging another HID has no effect.
+                ' Removal only clears the flags and closes the handles when the removed path
+                ' matches our device, so unplugging another HID has no effect.
                 If MyDeviceManagement.DeviceNameMatch(m, MyDevicePathName) Then
                     MyDeviceDetected = False
                     TransportDeviceDetected = False
+                    FileIOApiDeclarations.CloseHandle(HIDHandle)
+                    FileIOApiDeclarations.CloseHandle(ReadHandle)
+                    FileIOApiDeclarations.CloseHandle(WriteHandle)
+                    HIDHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+                    ReadHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
+                    WriteHandle = FileIOApiDeclarations.INVALID_HANDLE_VALUE
                 End If
             End If
         Catch ex As Exception
@@ -248,8 +255,9 @@ Public Class UsbHid
     End Function
 
     ''' <summary>
-    ''' Copies buf(0) through buf(length), which is length + 1 bytes. So buf needs at least
-    ''' length + 1 elements and length must be at most FeatureReportByteLength - 1.
+    ''' Copies buf(0) through buf(length), which is length + 1 bytes, and puts the same bytes of
+    ''' the feature report read back into them. So buf needs at least length + 1 elements and
+    ''' length must be at most FeatureReportByteLength - 1.
     ''' </summary>
     Private Sub ExchangeFeatureReports(buf() As Byte, length As Integer)
         Dim myFR As Hid.InFeatureReport
@@ -274,6 +282,11 @@ Public Class UsbHid
                 ' Uses HidD_GetFeature to read a Feature report
                 ' ***
                 myFR.Read(ReadHandle, HIDHandle, WriteHandle, MyDeviceDetected, inFRbuffer, writeFRresult)
+                If writeFRresult Then
+                    For i = 0 To length
+                        buf(i) = inFRbuffer(i)
+                    Next
+                End If
             End If
         Catch ex As Exception
             HandleException("ExchangeFeatureReports()", ex)

@@ -15,12 +15,23 @@ Public Class UsbHidTests
         Assert.True(hid.deviceIsAttached())
         deviceChange(hid, &H8004, AdapterPath)
         Assert.False(hid.deviceIsAttached())
+        Assert.False(hid.deviceAttached())
+        ' Another device arriving does not bring the adapter back.
+        deviceChange(hid, &H8000, OtherPath)
+        Assert.False(hid.deviceIsAttached())
         deviceChange(hid, &H8000, AdapterPath)
         Assert.True(hid.deviceIsAttached())
         Array.Clear(rxBuffer, 0, rxBuffer.Length)
         request(0) = EV2400.UsbCommand.getVersion
         hid.ReadAndWriteToDevice(request, 64, rxBuffer)
         Assert.Equal(Of Byte)(EV2400.UsbCommand.getVersionResponse, rxBuffer(0))
+        Assert.True(hid.deviceAttached())
+        Environment.SetEnvironmentVariable("EV2400_STUB_UNPLUGGED", "1")
+        Try
+            Assert.False(New UsbHid().deviceAttached())
+        Finally
+            Environment.SetEnvironmentVariable("EV2400_STUB_UNPLUGGED", Nothing)
+        End Try
     End Sub
 
     <Fact>
