@@ -750,8 +750,7 @@ Imports System.Threading
     Public Function blockWrite(ByVal devAddr As Byte, ByVal command As Byte, ByVal len As Integer, ByRef data() As Byte) As UsbTransportStatus Implements IEV2400.blockWrite
         Dim outBuf() As Byte
         Dim numBytesLeft As Integer
-        Dim iter, bufferIter, loopLen As Integer
-        Dim tempLen As Object
+        Dim iter, bufferIter, tempLen As Integer
 
         debug("Entering blockWrite()")
         Lock("blockWrite")
@@ -797,7 +796,7 @@ Imports System.Threading
             If numBytesLeft > 60 Then
                 tempLen = 60
             End If
-            For iter = 0 To CInt(tempLen - 1)
+            For iter = 0 To tempLen - 1
                 outBuf(iter + 4) = data(bufferIter)
                 bufferIter += 1
             Next
