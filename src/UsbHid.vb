@@ -73,9 +73,7 @@ Public Class UsbHid
         ' Room for 128 paths, and the search loop below stops after index 127.
         Dim DevicePathName(127) As String
         Dim Result As Boolean
-        Dim DeviceInfoSet As String
         Dim HidGuid As System.Guid
-        Dim LastDevice As Boolean
         Dim MemberIndex As Integer
         Dim myProductID As Int16
         Dim myVendorID As Int16
@@ -91,17 +89,14 @@ Public Class UsbHid
             ' ***
 
             HidGuid = System.Guid.Empty
-            LastDevice = False
             MyDeviceDetected = False
-            Security.lpSecurityDescriptor = CType(0, Integer)
+            Security.lpSecurityDescriptor = 0
             Security.bInheritHandle = CInt(True)
             Security.nLength = Len(Security)
             myVendorID = &H451
             myProductID = &H5F00
 
             HidApiDeclarations.HidD_GetHidGuid(HidGuid)
-
-            DeviceInfoSet = HidGuid.ToString
 
             ' ***
             ' API function: FileIOApiDeclarations.CreateFile
@@ -337,8 +332,6 @@ Public Class UsbHid
                     ' ----
                     Dim MyInputReport As Hid.InputReport
                     MyInputReport = New Hid.InputReport
-
-                    Dim ReadInputReportBufferLambda As ReadInputReportDelegate = AddressOf MyInputReport.Read
 
                     MyInputReport.Read(ReadHandle, HIDHandle, WriteHandle, MyDeviceDetected, InputReportBuffer, writeIRresult)
                 End If
